@@ -797,6 +797,33 @@ Public Class LabelsFromJson
             <MarshalAs(UnmanagedType.LPStr)>
             Public pDataType As String
         End Structure
+
+        ''' <summary>
+        ''' Sends the string to the named printer as one RAW document, so the spooler passes the
+        ''' ZPL to the printer unchanged. Returns False when a spooler call fails.
+        ''' </summary>
+        Public Shared Function SendStringToPrinter(printerName As String, text As String) As Boolean
+            Dim hPrinter As IntPtr = IntPtr.Zero
+            Dim docInfo As New DOCINFOA With {.pDocName = "ZPL Label", .pDataType = "RAW"}
+            Dim written As Integer = 0
+            Dim success As Boolean = False
+            Dim pBytes As IntPtr = Marshal.StringToCoTaskMemAnsi(text)
+            Try
+                If OpenPrinter(printerName, hPrinter, IntPtr.Zero) Then
+                    If StartDocPrinter(hPrinter, 1, docInfo) Then
+                        If StartPagePrinter(hPrinter) Then
+                            success = WritePrinter(hPrinter, pBytes, text.Length, written)
+                            EndPagePrinter(hPrinter)
+                        End If
+                        EndDocPrinter(hPrinter)
+                    End If
+                    ClosePrinter(hPrinter)
+                End If
+            Finally
+                Marshal.FreeCoTaskMem(pBytes)
+            End Try
+            Return success
+        End Function
     End Class
 
 
