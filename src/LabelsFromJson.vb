@@ -470,9 +470,9 @@ Public Class LabelsFromJson
                     row.Bin = parts(2)
 
                     Dim qty As Integer = 0
-                    ' TryParse leaves 0 when the text is not a whole number, so a bad value gives
-                    ' 0 instead of dropping the row. For example, "9.00" also becomes 0.
-                    Integer.TryParse(parts(3), qty)
+                    ' Read as CInt reads it, like LoadCsv, so "9.00" gives 9. Text that is no
+                    ' number leaves 0 instead of dropping the row.
+                    If IsNumeric(parts(3)) Then qty = CInt(parts(3))
                     row.Qty = qty
 
                     row.Date1 = parts(4)
