@@ -1,5 +1,3 @@
-Imports System.Text
-
 ''' <summary>One test a job of JOBS.md, through the main window as the program runs it.</summary>
 Public Class JobTests
 
