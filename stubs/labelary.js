@@ -6,7 +6,7 @@
 const http = require("http");
 const { ready } = require("zpl-renderer-js");
 
-const port = Number(process.argv[2] || process.env.LABELARY_PORT || 8089);
+const port = Number(process.argv[2] || 8089);
 const route = /^\/v1\/printers\/(\d+)dpmm\/labels\/([\d.]+)x([\d.]+)\/(\d+)\/?$/;
 
 function reply(res, status, type, body) {
@@ -20,15 +20,15 @@ const server = http.createServer((req, res) => {
   const chunks = [];
   req.on("data", (chunk) => chunks.push(chunk));
   req.on("end", async () => {
-    const [, dpmm, widthIn, heightIn, index] = match;
+    const [dpmm, widthIn, heightIn, index] = match.slice(1).map(Number);
     try {
       const { api } = await ready;
       // Label size in dots as the printer counts them: 8 dpmm is 203 dpi, so 4x6 in is 812x1218.
-      const dpi = Math.round(Number(dpmm) * 25.4);
+      const dpi = Math.round(dpmm * 25.4);
       const pngs = await api.zplToBase64MultipleAsync(Buffer.concat(chunks).toString("utf8"),
-        Math.round(Number(widthIn) * dpi) / dpmm, Math.round(Number(heightIn) * dpi) / dpmm, Number(dpmm));
-      if (Number(index) >= pngs.length) return reply(res, 404, "text/plain", "ERROR: Label index out of bounds");
-      reply(res, 200, "image/png", Buffer.from(pngs[Number(index)], "base64"));
+        Math.round(widthIn * dpi) / dpmm, Math.round(heightIn * dpi) / dpmm, dpmm);
+      if (index >= pngs.length) return reply(res, 404, "text/plain", "ERROR: Label index out of bounds");
+      reply(res, 200, "image/png", Buffer.from(pngs[index], "base64"));
     } catch (err) {
       reply(res, 400, "text/plain", "ERROR: " + (err && err.message ? err.message : err));
     }
