@@ -73,7 +73,10 @@ Public Class LabelPreview
                 If PicturePreview.Image IsNot Nothing Then
                     PicturePreview.Image.Dispose()
                 End If
-                PicturePreview.Image = Image.FromStream(ms)
+                ' A copy, as an image read from a stream needs that stream open, and it closes here.
+                Using loaded As Image = Image.FromStream(ms)
+                    PicturePreview.Image = New Bitmap(loaded)
+                End Using
             End Using
 
             ' Opens modally only after the image has loaded; any failure above goes to the message
@@ -125,18 +128,21 @@ Public Class LabelPreview
                 Dim fullPath As String = Path.Combine(savePath, safeFileName & ".png")
 
                 ' Create a save file dialog for the user
-                Dim saveDialog As New SaveFileDialog()
-                saveDialog.Filter = "PNG Files|*.png|JPEG Files|*.jpg|All Files|*.*"
-                saveDialog.DefaultExt = "png"
-                saveDialog.FileName = safeFileName & ".png"
-                ' The folder is created above, so the dialog can open in it even on first use.
-                saveDialog.InitialDirectory = savePath
+                Using saveDialog As New SaveFileDialog()
+                    saveDialog.Filter = "PNG Files|*.png|JPEG Files|*.jpg|All Files|*.*"
+                    saveDialog.DefaultExt = "png"
+                    saveDialog.FileName = safeFileName & ".png"
+                    ' The folder is created above, so the dialog can open in it even on first use.
+                    saveDialog.InitialDirectory = savePath
 
-                ' Show the dialog and save if user clicks OK
-                If saveDialog.ShowDialog() = DialogResult.OK Then
-                    PicturePreview.Image.Save(saveDialog.FileName)
-                    MessageBox.Show("התמונה נשמרה בהצלחה!" & vbCrLf & "נתיב: " & saveDialog.FileName, "נשמר", MessageBoxButtons.OK, MessageBoxIcon.Information)
-                End If
+                    ' Show the dialog and save if user clicks OK
+                    If saveDialog.ShowDialog() = DialogResult.OK Then
+                        ' The format follows the name's extension, so a .jpg name gets JPEG data.
+                        Dim isJpeg As Boolean = Path.GetExtension(saveDialog.FileName).ToLower() = ".jpg"
+                        PicturePreview.Image.Save(saveDialog.FileName, If(isJpeg, Imaging.ImageFormat.Jpeg, Imaging.ImageFormat.Png))
+                        MessageBox.Show("התמונה נשמרה בהצלחה!" & vbCrLf & "נתיב: " & saveDialog.FileName, "נשמר", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                    End If
+                End Using
             Catch ex As Exception
                 MessageBox.Show("שגיאה בשמירת התמונה: " & ex.Message, "שגיאה", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try

@@ -470,15 +470,15 @@ Public Class LabelsFromJson
                     row.Bin = parts(2)
 
                     Dim qty As Integer = 0
-                    ' Read as CInt reads it, like LoadCsv, so "9.00" gives 9. Text that is no
-                    ' number leaves 0 instead of dropping the row.
+                    ' Qty and Stock are read as CInt reads them, like LoadCsv, so "9.00" gives 9.
+                    ' Text that is no number leaves 0 instead of dropping the row.
                     If IsNumeric(parts(3)) Then qty = CInt(parts(3))
                     row.Qty = qty
 
                     row.Date1 = parts(4)
 
                     Dim stock As Integer = 0
-                    Integer.TryParse(parts(5), stock)
+                    If IsNumeric(parts(5)) Then stock = CInt(parts(5))
                     row.Stock = stock
 
                     ' Vendor - המרה ל-Integer

@@ -33,13 +33,14 @@ Public Class JobTests
     Public Sub LoadCsv_WritesJsonAndListsOneLabelPerValidRow()
         Using window = OpenMainWindow()
             Dim csv = "Code,Desc,Bin,Qty,Date1,Stock,Vendor,UM,PONum,LabelId,LineNum" & vbLf &
-                      "C100,""Wax Flower, 4 Stems"",B7,9.00,2026-12-01,5,4411,EA ,PO9,L0001,1" & vbLf &
+                      "C100,""Wax Flower, 4 Stems"",B7,9.00,2026-12-01,5.00,4411,EA ,PO9,L0001,1" & vbLf &
                       vbLf & "short,row,only" & vbLf & "End of run" & vbLf
             Dim seen = LoadFile(window, "טען קובץ CSV", "export.csv", csv)
             Dim written = IO.Directory.GetFiles("C:\JSON Files", "csvtoJson_*.json").Single()
             Assert.StartsWith("CSV הומר בהצלחה ל-JSON!" & vbCrLf & "נמצאו 1 פריטים" & vbCrLf & "נשמר ב: ", seen(1))
             Assert.Equal("1 מדבקות נטענו בהצלחה מ-JSON!", seen(2))
             Assert.Contains("""PONum"": ""PO9""", IO.File.ReadAllText(written))
+            Assert.Contains("""Stock"": 5,", IO.File.ReadAllText(written))
             Assert.Equal({"C100 - Wax Flower, 4 Stems"}, Find(Of ListBox)(window).Items.Cast(Of String)())
             Dim label = PrivateField(Of List(Of String))(window, "labelscsv").Single()
             Assert.Contains("^FO413,124^A0N,32,32^FD4411^FS", label)
