@@ -71,7 +71,7 @@ Public Class LabelsFromJson
     Private labelscsv As New List(Of String)
 
     ' ===== כפתורים =====
-    Private WithEvents Buttonloadcsv As Button
+    Private WithEvents ButtonLoadCsv As Button
     Private WithEvents ButtonPrint As Button
     Private WithEvents ButtonBarcodeWidth As Button
 
@@ -145,8 +145,7 @@ Public Class LabelsFromJson
         .Top = 50,
         .Width = 105
     }
-        ' ButtonLoadCsv and Buttonloadcsv are one field, since VB names ignore case. Assigning it
-        ' here hooks ButtonLoadCsv_Click.
+        ' Assigning it here hooks ButtonLoadCsv_Click.
         Me.Controls.Add(Me.ButtonLoadCsv)
 
         ' Label ל-IP
@@ -629,7 +628,7 @@ Public Class LabelsFromJson
     End Function
 
     ' ========== כפתור טעינת CSV ==========
-    Private Sub ButtonLoadCsv_Click(sender As Object, e As EventArgs) Handles Buttonloadcsv.Click
+    Private Sub ButtonLoadCsv_Click(sender As Object, e As EventArgs) Handles ButtonLoadCsv.Click
         Dim ofd As New OpenFileDialog()
         ofd.Filter = "CSV Files|*.csv|Text Files|*.txt|All Files|*.*"
 
