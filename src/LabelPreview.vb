@@ -97,8 +97,7 @@ Public Class LabelPreview
 
             Try
                 ' Send the ZPL code to the API and get the PNG image
-                Dim response As Byte() = client.UploadData(url, "POST", System.Text.Encoding.UTF8.GetBytes(zplCode))
-                Return response
+                Return client.UploadData(url, "POST", System.Text.Encoding.UTF8.GetBytes(zplCode))
             Catch ex As WebException
                 ' Only the message text carries over; the caller shows it with this prefix, which
                 ' marks it as a service failure rather than an image decoding error.

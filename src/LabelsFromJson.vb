@@ -224,9 +224,7 @@ Public Class LabelsFromJson
 
         ' Returns Nothing for an empty file or one holding only null. Malformed JSON throws, and
         ' the caller catches it.
-        Dim result = JsonConvert.DeserializeObject(Of RootOrder)(json)
-
-        Return result
+        Return JsonConvert.DeserializeObject(Of RootOrder)(json)
     End Function
 
     ' ========== בניית מדבקה (JSON) ==========
