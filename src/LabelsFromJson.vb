@@ -318,7 +318,7 @@ Public Class LabelsFromJson
         ' Description (Desc)
         zpl.AppendLine("^FO6,181^A0N,28,28^FD" & row.Desc & "^FS")
 
-        ' Vendor Name (Acme Corporation) - hardcoded as requested
+        ' Vendor Name (Acme Corporation) - hardcoded
         zpl.AppendLine("^FO8,276^A0N,41,41^FDAcme Corporation^FS")
 
         ' Quantity
@@ -536,12 +536,11 @@ Public Class LabelsFromJson
             Return Nothing
         End Try
     End Function
-    ' ========== עדכון LoadJsonFromCsv ==========
+    ' ========== LoadJsonFromCsv ==========
     Private Sub LoadJsonFromCsv(jsonPath As String)
         Try
             Dim json = File.ReadAllText(jsonPath, Encoding.UTF8)
 
-            ' יותר ניקוי חזק
             json = json.Trim()
             ' Trim does not remove U+FEFF, so a leading byte order mark still present after the
             ' read is stripped here, leaving the array bracket as the first character.
